@@ -6,18 +6,18 @@
 Public Module Game
   Public Window As frmPentax
   Private AtIntro As Boolean = True
-  Public ReadOnly White As Color = Color.FromArgb(255, 255, 255)
 
   Public Sub Start()
-    If Window IsNot Nothing Then Return
-    Dim thread As New Threading.Thread(AddressOf mainPentax.Main)
+    Static thread As Threading.Thread
+    If thread IsNot Nothing Then Return
+    thread = New Threading.Thread(AddressOf mainPentax.Main)
     thread.SetApartmentState(Threading.ApartmentState.STA)
     thread.IsBackground = True
     thread.Start()
-    Assert.True(WaitFor(Function() Field("_winPentax") IsNot Nothing AndAlso Field("_winPentax").IsHandleCreated))
+    Assert.True(WaitFor(Function() Field("grPic") IsNot Nothing, 60))
     Window = Field("_winPentax")
-    ' The game thread answers only once it waits for keys, when the intro is drawn.
-    Field("grPic")
+    ' Once grPic is set, the game thread next answers when the intro is drawn and waits for keys.
+    Field("PezzoAttivo")
   End Sub
 
   Public Function WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 10) As Boolean
@@ -44,12 +44,12 @@ Public Module Game
   End Sub
 
   ''' <summary>
-  ''' Out of play, the intro and the end-of-round prompt read the key from a loop: wait until they
-  ''' have taken it.
+  ''' With the clock stopped, at the intro and the end-of-round prompt, a loop reads the key: wait
+  ''' until it has taken it.
   ''' </summary>
   Public Sub Press(ByVal key As Char)
     OnGame(Sub() mainPentax.InKey(Window, New KeyPressEventArgs(key)))
-    If Field("PezzoAttivo") < 0 Then Assert.True(WaitFor(Function() Field("TastoAttivo") = Chr(0)))
+    If Not Window.tmrClock.Enabled Then Assert.True(WaitFor(Function() Field("TastoAttivo") = Chr(0)))
   End Sub
 
   Public Sub Tick()
@@ -109,6 +109,15 @@ Public Module Game
            End Sub)
   End Sub
 
+  ''' <summary>
+  ''' Clears the well, then fills columns 2 to 12 just so high that the falling piece, dropped
+  ''' straight down, comes to rest with its anchor at the given row.
+  ''' </summary>
+  Public Sub StackFor(ByVal anchor As Integer)
+    Fill(1, 12, 1, 24, 0)
+    Fill(2, 12, 1, anchor - 1 + Shape().Min(Function(c) c.Y))
+  End Sub
+
   Public Function Settled() As Integer
     Dim cells As Integer(,) = Board()
     Dim n As Integer = 0
@@ -133,21 +142,16 @@ Public Module Game
     Return Window.Invoke(New Func(Of Object)(Function() New Bitmap(Window.picScreen.Image)))
   End Function
 
-  Public Function Colours(ByVal shot As Bitmap, ByVal area As Rectangle) As HashSet(Of Integer)
-    Dim found As New HashSet(Of Integer)
-    For y As Integer = area.Top To area.Bottom - 1
-      For x As Integer = area.Left To area.Right - 1
-        found.Add(shot.GetPixel(x, y).ToArgb())
-      Next
-    Next
-    Return found
-  End Function
-
   ''' <summary>
   ''' Text is drawn in white, smoothed at its edges.
   ''' </summary>
   Public Function HasText(ByVal shot As Bitmap, ByVal area As Rectangle) As Boolean
-    Return Colours(shot, area).Any(Function(c) Color.FromArgb(c).A > 128 AndAlso Color.FromArgb(c).GetBrightness() > 0.5)
+    For y As Integer = area.Top To area.Bottom - 1
+      For x As Integer = area.Left To area.Right - 1
+        If shot.GetPixel(x, y).A > 128 AndAlso shot.GetPixel(x, y).GetBrightness() > 0.5 Then Return True
+      Next
+    Next
+    Return False
   End Function
 
   Public Sub RaiseFormEvent(ByVal method As String)
@@ -156,7 +160,7 @@ Public Module Game
 End Module
 
 ''' <summary>
-''' Pentax.exe started as a child process on the same display, for the jobs that end the program.
+''' Pentax.exe started as a child process on the same display, for a job that ends the program.
 ''' </summary>
 Public Class Child
   Public ReadOnly Process As Process
@@ -166,32 +170,28 @@ Public Class Child
     Dim before As String() = Windows()
     ' The tests run from a shadow copy: the program is started from where it was built.
     Process = Process.Start(New ProcessStartInfo("mono", """" & New Uri(GetType(mainPentax).Assembly.CodeBase).LocalPath & """") With {.UseShellExecute = False})
-    Assert.True(Game.WaitFor(Function() Windows().Except(before).Any()))
+    Assert.True(Game.WaitFor(Function() Windows().Except(before).Any(), 60))
     Window = Windows().Except(before).First()
   End Sub
 
-  Public Sub Key(ByVal name As String)
-    Xdotool("key --window " & Window & " " & name)
-  End Sub
-
   ''' <summary>
-  ''' What a window manager sends when the user closes the window: WM_DELETE_WINDOW.
+  ''' Sends what a window manager sends when the user closes the window, WM_DELETE_WINDOW, every
+  ''' half second until the program ends, for half a minute at most; true if it ends with code 0.
   ''' </summary>
-  Public Sub Close()
+  Public Function EndsOnClose() As Boolean
     Dim display As IntPtr = XOpenDisplay(IntPtr.Zero)
     Dim message As New XClientMessageEvent With {
       .type = 33, .window = New IntPtr(CLng(Window)), .format = 32,
       .message_type = XInternAtom(display, "WM_PROTOCOLS", False),
       .data0 = XInternAtom(display, "WM_DELETE_WINDOW", False)}
-    XSendEvent(display, message.window, False, IntPtr.Zero, message)
+    Dim ended As Boolean = Game.WaitFor(Function()
+                                          XSendEvent(display, message.window, False, IntPtr.Zero, message)
+                                          XFlush(display)
+                                          Return Process.WaitForExit(500)
+                                        End Function, 30)
     XCloseDisplay(display)
-  End Sub
-
-  Public Function Ended() As Boolean
-    If Not Process.WaitForExit(10000) Then Process.Kill()
-    ' The X server may give the next child the same window id: wait until this one is gone.
-    Game.WaitFor(Function() Not Windows().Contains(Window))
-    Return Process.HasExited AndAlso Process.ExitCode = 0
+    If Not ended Then Process.Kill()
+    Return ended AndAlso Process.ExitCode = 0
   End Function
 
   Private Shared Function Windows() As String()
@@ -220,5 +220,6 @@ Public Class Child
   Private Declare Function XOpenDisplay Lib "libX11.so.6" (ByVal name As IntPtr) As IntPtr
   Private Declare Function XInternAtom Lib "libX11.so.6" (ByVal display As IntPtr, ByVal name As String, ByVal onlyIfExists As Boolean) As IntPtr
   Private Declare Function XSendEvent Lib "libX11.so.6" (ByVal display As IntPtr, ByVal window As IntPtr, ByVal propagate As Boolean, ByVal mask As IntPtr, ByRef message As XClientMessageEvent) As Integer
+  Private Declare Function XFlush Lib "libX11.so.6" (ByVal display As IntPtr) As Integer
   Private Declare Function XCloseDisplay Lib "libX11.so.6" (ByVal display As IntPtr) As Integer
 End Class

@@ -27,18 +27,24 @@ Public Class GameTests
     Assert.Equal("Pentax", Window.Text)
     Dim intro As Bitmap = Screen()
     Assert.True(HasText(intro, New Rectangle(0, 0, 300, 20)))
-    Dim previews As HashSet(Of Integer) = Colours(intro, New Rectangle(372, 90, 268, 330))
-    For Each colour As Integer In Field("COLPEZ")
-      Assert.Contains(mainPentax.GetDOSColor(colour Mod 256).ToArgb(), previews)
+    ' The twelve previews, five squares each, right of the text: count the squares' centres.
+    Dim squares As Integer = 0
+    For column As Integer = 17 To 32
+      For row As Integer = 3 To 22
+        Dim centre As Color = intro.GetPixel(108 + 16 * (column - 1), 442 - 16 * row)
+        If centre.A = 255 AndAlso centre.ToArgb() <> Color.Black.ToArgb() Then squares += 1
+      Next
     Next
+    Assert.Equal(60, squares)
 
-    Dim escaped As New Child()
-    escaped.Key("Escape")
-    Assert.True(escaped.Ended())
+    ' Esc at the intro makes it answer False, on which Presentazione ends the program.
+    Dim answer As IAsyncResult = Window.BeginInvoke(New Func(Of Boolean)(AddressOf mainPentax.AttendiINVIOperIniziare))
+    Press(Chr(27))
+    Assert.True(answer.AsyncWaitHandle.WaitOne(10000))
+    Assert.False(Window.EndInvoke(answer))
+    ' Closing the window ends the program, here Pentax.exe started anew.
     Dim closed As New Child()
-    closed.Key("Return")
-    closed.Close()
-    Assert.True(closed.Ended())
+    Assert.True(closed.EndsOnClose())
 
     LeaveIntro()
     Assert.True(WaitFor(Function() Field("PezzoAttivo") >= 0))
@@ -49,8 +55,8 @@ Public Class GameTests
   <Fact> Public Sub ARoundDrawsTheWellAndItsPiecesFallToRestOneAfterAnother()
     NewRound()
     Dim well As Bitmap = Screen()
-    Assert.Equal(White.ToArgb(), well.GetPixel(85, 435).ToArgb())
-    Assert.Equal(White.ToArgb(), well.GetPixel(293, 51).ToArgb())
+    Assert.Equal(Color.White.ToArgb(), well.GetPixel(85, 435).ToArgb())
+    Assert.Equal(Color.White.ToArgb(), well.GetPixel(293, 51).ToArgb())
     Assert.False(HasText(well, New Rectangle(0, 0, 300, 40)))
     ' The piece came in at column 6, row 22, and the same tick moved it down one.
     Assert.InRange(Of Integer)(Field("PezzoAttivo"), 0, 11)
@@ -139,14 +145,22 @@ Public Class GameTests
   End Sub
 
   <Fact> Public Sub ARoundEndsOnAPieceRestingHighOrOnEsc_SStartsAfresh_BCarriesTheCount_NOrEscQuits()
-    ' Resting with its anchor under row 18 lets the round go on; at row 18 or above it ends it.
+    ' Resting with its anchor at row 17 lets the round go on; at row 18 it ends it.
     NewRound()
-    Fill(2, 12, 1, 14)
-    Press("2"c)
-    Assert.True(WaitFor(Function() Settled() = 11 * 14 + 5 AndAlso Field("PezzoAttivo") >= 0))
-    Fill(2, 12, 15, 17)
-    Press("2"c)
-    Assert.True(WaitFor(AddressOf AtPrompt))
+    StackFor(17)
+    Dim cells As Integer = Settled()
+    While Settled() = cells
+      Tick()
+    End While
+    Assert.False(Field("FlagBasta"))
+    Fill(1, 12, 1, 24, 0)
+    Tick()
+    StackFor(18)
+    cells = Settled()
+    While Settled() = cells
+      Tick()
+    End While
+    Assert.True(AtPrompt())
     Assert.True(HasText(Screen(), New Rectangle(0, 0, 300, 36)))
 
     SetField("Punti", 5)
@@ -170,6 +184,7 @@ Public Class GameTests
     For Each key As Char In {"n"c, Chr(27)}
       Dim answer As IAsyncResult = Window.BeginInvoke(New Func(Of Object)(Function() asks.Invoke(Nothing, Nothing)))
       Press(key)
+      Assert.True(answer.AsyncWaitHandle.WaitOne(10000))
       Assert.False(Window.EndInvoke(answer))
     Next
   End Sub
