@@ -100,10 +100,11 @@ Public Module Game
   End Function
 
   Public Sub Fill(ByVal x1 As Integer, ByVal x2 As Integer, ByVal y1 As Integer, ByVal y2 As Integer, Optional ByVal value As Integer = 1)
+    Dim cells As Integer(,) = Board()
     OnGame(Sub()
              For y As Integer = y1 To y2
                For x As Integer = x1 To x2
-                 Board()(x, y) = value
+                 cells(x, y) = value
                Next
              Next
            End Sub)
