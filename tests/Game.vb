@@ -164,8 +164,8 @@ End Module
 ''' Pentax.exe started as a child process on the same display, for a job that ends the program.
 ''' </summary>
 Public Class Child
-  Public ReadOnly Process As Process
-  Public ReadOnly Window As String
+  Private ReadOnly Process As Process
+  Private ReadOnly Window As String
 
   Public Sub New()
     Dim before As String() = Windows()
