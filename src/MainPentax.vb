@@ -385,9 +385,9 @@ Module mainPentax
     ' FlagBaro, set by "B" at the end-of-round prompt, carries both the score and the speed into
     ' the next round.
     If Not FlagBaro Then
-      ' This is tested before Punti is reset. The speed rises only when a round ends with exactly
-      ' PUNTILIMITE rows.
-      If Punti = PUNTILIMITE And Attesa > 1 Then Attesa = Attesa - 1
+      ' This is tested before Punti is reset. The speed rises only when a round ends with more than
+      ' PUNTILIMITE rows, as a full round of PREMIOFINALE rows does.
+      If Punti > PUNTILIMITE And Attesa > 1 Then Attesa = Attesa - 1
       Punti = 0
       Premio = 0
     End If

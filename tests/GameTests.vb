@@ -170,12 +170,12 @@ Public Class GameTests
     Tick()
     Assert.True(AtPrompt())
 
-    ' 28 rows would otherwise speed the next round up and be reset.
-    SetField("Punti", 28)
+    ' 29 rows would otherwise speed the next round up and be reset.
+    SetField("Punti", 29)
     Press("B"c)
     Press("S"c)
     Assert.True(WaitFor(Function() Window.tmrClock.Enabled))
-    Assert.Equal(28, Field("Punti"))
+    Assert.Equal(29, Field("Punti"))
     Assert.Equal(600, Field("Attesa"))
     SetField("FlagBaro", False)
 
@@ -189,8 +189,8 @@ Public Class GameTests
     Next
   End Sub
 
-  <Fact> Public Sub ARoundEndingWithExactlyTwentyEightRowsMakesTheNextFaster_DownToATenth()
-    For Each speed As Integer() In {New Integer() {3, 28, 2}, New Integer() {3, 29, 3}, New Integer() {1, 28, 1}}
+  <Fact> Public Sub ARoundEndingWithMoreThanTwentyEightRowsMakesTheNextFaster_DownToATenth()
+    For Each speed As Integer() In {New Integer() {3, 29, 2}, New Integer() {3, 28, 3}, New Integer() {1, 29, 1}}
       EndRound()
       SetField("Punti", speed(1))
       NewRound(speed(0))
